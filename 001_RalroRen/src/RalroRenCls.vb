@@ -88,6 +88,7 @@ Public Class RalroRenCls
         Bw100Hz = 8
         Bw30Hz = 9
         Bw10Hz = 10
+        BwAuto = 11
     End Enum
 
     Public Enum shSaPreampAttenSettings

@@ -130,14 +130,14 @@ namespace DemodSignal
 
             // ModType 1 selects AM at 1350 kHz with a 10 kHz span, 2 selects wide FM at 95.5 MHz
             // with a 10 MHz span, and any other value falls back to narrow FM at 6 MHz.
-            SaParameters.MeasureId = RalroRenCls.shSaMeasureId.shSaMeasureIdClearWrite;
+            SaParameters.MeasureId = RalroRenCls.shSaMeasureId.SaDemodSignalId;
 
             if (ModType == 1)
             {
 
                 SaParameters.SaConfigParameters.FrequencySpan = 10 * frequency_KHz;
                 SaParameters.SaConfigParameters.CenterFrequency = 1350 * frequency_KHz;
-                SaParameters.DemodSignal.ModulationType = RalroRenCls.shSaDemodBands.shSaDemodAmBand; // Play AM Band
+                SaParameters.DemodSignal.ModulationType = RalroRenCls.shSaDemodBands.AM_Modulation; // Play AM Band
 
                 Console.Write("Demod Signal Playing AM_Modulation 1350 KHz\r\n");
 
@@ -147,7 +147,7 @@ namespace DemodSignal
 
                 SaParameters.SaConfigParameters.FrequencySpan = 10 * frequency_MHz;
                 SaParameters.SaConfigParameters.CenterFrequency = 95500 * frequency_KHz;
-                SaParameters.DemodSignal.ModulationType = RalroRenCls.shSaDemodBands.shSaDemodWideFmBand; // Play WideFM Band
+                SaParameters.DemodSignal.ModulationType = RalroRenCls.shSaDemodBands.Wideband_FM_Modulation; // Play WideFM Band
 
                 Console.Write("Demod Signal Playing Wideband_FM_Modulation 95.500 MHz\r\n");
 
@@ -157,14 +157,14 @@ namespace DemodSignal
 
                 SaParameters.SaConfigParameters.FrequencySpan = 1 * frequency_MHz;
                 SaParameters.SaConfigParameters.CenterFrequency = 6000 * frequency_KHz;
-                SaParameters.DemodSignal.ModulationType = RalroRenCls.shSaDemodBands.shSaDemodNarrowFmBand; // Play NarrowFM Band
+                SaParameters.DemodSignal.ModulationType = RalroRenCls.shSaDemodBands.Narrowband_FM_Modulation; // Play NarrowFM Band
                 Console.Write("Demod Signal Playing Narrowband_FM_Modulation\r\n");
 
             }
 
-            SaParameters.SaConfigParameters.PreampAttenuation = RalroRenCls.shSaPreampAttenSettings.shSaPreampAtten0dB;
-            SaParameters.SaConfigParameters.ResolutionBandwidth = RalroRenCls.shSaBwSettings.shSaBwAuto;
-            SaParameters.SaTriggerParameters.TriggerMode = RalroRenCls.shSaTriggerModes.shSaTriggerModeNone;
+            SaParameters.SaConfigParameters.PreampAttenuation = RalroRenCls.shSaPreampAttenSettings.PreampOffAtten00dB;
+            SaParameters.SaConfigParameters.ResolutionBandwidth = RalroRenCls.shSaBwSettings.BwAuto;
+            SaParameters.SaTriggerParameters.TriggerMode = RalroRenCls.shSaTriggerModes.TriggerModeFreeRep;
 
 
             ErrorCode = MyVbClass.VbshSaStart(DeviceConnection, SaParameters);

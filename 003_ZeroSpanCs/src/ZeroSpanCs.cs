@@ -96,12 +96,12 @@ namespace ZeroSpanCs
             }
 
             // Select Measurement
-            SaParameters.MeasureId = RalroRenCls.shSaMeasureId.SA_ZEROSPAN;
+            SaParameters.MeasureId = RalroRenCls.shSaMeasureId.SaZeroSpanId;
             // The same sweep time is reused for every run and also sets the data timeout computed
             // in the loop.
             SaParameters.ZeroSpan.SweepTime = 1;
             SaParameters.SaConfigParameters.CenterFrequency = 1e6;
-            SaParameters.SaTriggerParameters.TriggerMode = RalroRenCls.shSaTriggerModes.SA_TRIGGER_MODE_FREE;
+            SaParameters.SaTriggerParameters.TriggerMode = RalroRenCls.shSaTriggerModes.TriggerModeFreeSingle;
 
             for (int k = 0; k < 20; k++)
             {
