@@ -26,6 +26,11 @@ Public Class RalroRenClsTests
         Return Data
     End Function
 
+    Private Sub StartAndRead(Connection() As Byte, Parameters As RalroRenCls.shSaParameters_t, ByRef Data As RalroRenCls.shSaData_t)
+        Assert.Equal(0, Analyzer.VbshSaStart(Connection, Parameters))
+        Assert.Equal(0, Analyzer.VbshSaGetData(Connection, Data, 100))
+    End Sub
+
     ' One block of the demod signal measurement at 1350 kHz, as DemodSignal reads it.
     Private Function ReadDemodBlock(Signals As String) As RalroRenCls.shSaDemodData_t
         Dim Connection = Connect(Signals)
@@ -71,8 +76,7 @@ Public Class RalroRenClsTests
         Parameters.SaConfigParameters.CenterFrequency = 2400000000.0
         Parameters.SaConfigParameters.FrequencySpan = 704000.0
         Dim Data = NewSweep()
-        Assert.Equal(0, Analyzer.VbshSaStart(Connection, Parameters))
-        Assert.Equal(0, Analyzer.VbshSaGetData(Connection, Data, 100))
+        StartAndRead(Connection, Parameters, Data)
         Assert.Equal(2399648000.0, Data.FreqData(0))
         Assert.Equal(2400000000.0, Data.FreqData(352))
         Assert.Equal(2400352000.0, Data.FreqData(704))
@@ -87,8 +91,7 @@ Public Class RalroRenClsTests
         Parameters.SaConfigParameters.CenterFrequency = 5000000.0
         Parameters.ZeroSpan.SweepTime = 2
         Dim Data = NewSweep()
-        Assert.Equal(0, Analyzer.VbshSaStart(Connection, Parameters))
-        Assert.Equal(0, Analyzer.VbshSaGetData(Connection, Data, 100))
+        StartAndRead(Connection, Parameters, Data)
         Assert.Equal(0, Analyzer.VbshSaGetData(Connection, Data, 100))
         Assert.Equal(RalroRenCls.shSaMeasureId.SaZeroSpanId, Data.MeasureId)
         Assert.Equal(2S, Data.SweepCount)
@@ -98,8 +101,7 @@ Public Class RalroRenClsTests
 
         Parameters.MeasureId = RalroRenCls.shSaMeasureId.SaSpecAnId
         Parameters.SaConfigParameters.FrequencySpan = 1000000.0
-        Assert.Equal(0, Analyzer.VbshSaStart(Connection, Parameters))
-        Assert.Equal(0, Analyzer.VbshSaGetData(Connection, Data, 100))
+        StartAndRead(Connection, Parameters, Data)
         Assert.Equal(RalroRenCls.shSaMeasureId.SaSpecAnId, Data.MeasureId)
         Assert.Equal(5000000.0, Data.FreqData(352))
         Assert.Equal(-30.0F, Data.SweepData(352))
