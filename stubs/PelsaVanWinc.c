@@ -128,11 +128,12 @@ int shSaGetData(uint8_t *connection, uint8_t *d, short timeout) {
     put_le(d, measure_id, 4);
     put_le(d + 4, ++sweep_count, 2);
     double step = span / (POINTS - 1);
+    const Signal *at_center = strongest(center, half_rbw); /* what zero span sees throughout */
     for (int i = 0; i < POINTS; i++) {
         const Signal *g;
         if (measure_id == ZERO_SPAN_ID) {
             put_float(d + 5656 + 4 * i, (float)(sweep_time_ms * i / (POINTS - 1)));
-            g = strongest(center, half_rbw);
+            g = at_center;
         } else {
             double f = center - span / 2 + step * i;
             put_le(d + 16 + 8 * i, (uint64_t)llround(f), 8);
