@@ -300,7 +300,9 @@ Public Class RalroRenCls
         Dim sPar As Byte() = New Byte(MaxParamsLn) {}
         Dim Status As Integer = 0
         Status = shSaParametersInit(sPar)
+        If Status Then Return Status
         ConvertBytesToParams(sPar, SaParameters) '//--translates the array of Bytes into the Parameters
+        Return Status
     End Function
     '
     Public Function VbshSaStart(ByVal Connection() As Byte, ByVal SaParameters As shSaParameters_t) As Integer
@@ -380,13 +382,13 @@ Public Class RalroRenCls
         If Status Then Return Status
         MySaDemodData.DemodDataCount = CType(Int(ReadDouble(DllData, 0, 2)), Short)
         ' The count is capped at 20000 so reads stay inside the 40009-byte buffer. The highest
-        ' index read is 2 + 20000*2 + 1 = 40003.
+        ' index read is 2 + 19999*2 + 1 = 40001.
         If MySaDemodData.DemodDataCount > MaxDemodCount Then
             MySaDemodData.DemodDataCount = MaxDemodCount
         End If
-        ' The loop runs 0 To DemodDataCount inclusive, so DemodData must hold at least
-        ' DemodDataCount + 1 elements, up to 20001.
-        For I = 0 To MySaDemodData.DemodDataCount
+        ' The loop copies DemodDataCount samples, so DemodData must hold at least that many, up
+        ' to 20000.
+        For I = 0 To MySaDemodData.DemodDataCount - 1
             MySaDemodData.DemodData(I) = BitConverter.ToInt16(DllData, Index + (I * 2))
         Next
         Return Status
@@ -411,7 +413,7 @@ Public Class RalroRenCls
         If DemodData.DemodDataCount > MaxDemodCount Then
             DemodData.DemodDataCount = MaxDemodCount
         End If
-        For I = 0 To DemodData.DemodDataCount
+        For I = 0 To DemodData.DemodDataCount - 1
             ReadBytesFromShort(AudioData, DemodData.DemodData(I), I * 2)
         Next
         Return shPlayAudioData(AudioData, DemodData.DemodDataCount)
@@ -679,8 +681,10 @@ Public Class RalroRenCls
         Dim BiggerStill As Integer = 16777216
         Dim BigMid As Integer = 65536
         Dim BigLit As Integer = 256
-        ' The limit is 2^40 (1099511627776). Larger values return 1 and write nothing, so the
-        ' target bytes keep their old contents.
+        ' The value is first rounded to a whole number, so a fraction carries into the higher
+        ' bytes. The limit is 2^40 (1099511627776). Larger values return 1 and write nothing, so
+        ' the target bytes keep their old contents.
+        DoubleValue = Math.Round(DoubleValue)
         If DoubleValue < UBnd Then
             ' The value is peeled off by 2^32, 2^24, 2^16 and 256. Example: 2,400,000,000 Hz
             ' becomes 00 18 0D 8F 00 00 00 00.
@@ -695,8 +699,8 @@ Public Class RalroRenCls
             DoubleValue -= TempM2Big * BigMid
             Temp4Big = Int(DoubleValue / BigLit)
             If Temp4Big > BigLit Then Return 1
-            ' Assigning to an Integer rounds the fractional remainder into the lowest byte.
-            ' Example: 1000.7 gives 3 in byte 1 and 232.7 rounded to 233 in byte 0.
+            ' Example: 1000.7 is rounded to 1001, giving 3 in byte 1 and 233 in byte 0; 511.7
+            ' becomes 512, giving 2 in byte 1 and 0 in byte 0.
             Tempshort = DoubleValue - (Temp4Big * BigLit)
             If Tempshort > BigLit Then Return 1
             bytes(StartIndex) = CType(Tempshort, Byte)

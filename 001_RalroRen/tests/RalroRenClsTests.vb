@@ -80,6 +80,10 @@ Public Class RalroRenClsTests
         Assert.Equal(2399648000.0, Data.FreqData(0))
         Assert.Equal(2400000000.0, Data.FreqData(352))
         Assert.Equal(2400352000.0, Data.FreqData(704))
+        ' A remainder of 255.5 or more in the lowest byte carries into the next.
+        Parameters.SaConfigParameters.CenterFrequency = 2399999999.6
+        StartAndRead(Connection, Parameters, Data)
+        Assert.Equal(2400000000.0, Data.FreqData(352))
         Analyzer.VbshDisconnect(Connection)
     End Sub
 

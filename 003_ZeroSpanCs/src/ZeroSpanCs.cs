@@ -80,6 +80,10 @@ namespace ZeroSpanCs
 
             // Initialize measure
             Result = BirdShCS.VbshInitialize();
+            if (Result != 0)
+            {
+                return Result;
+            }
 
             // Default Connection
             Result = BirdShCS.VbshConnectDefault(ref DeviceConnection);
