@@ -16,7 +16,6 @@ namespace DemodSignal
             // Connection handle buffer of 101 bytes, filled by the connect call and passed to
             // every later device call.
             byte[] DeviceConnection = new byte[101];
-            IntPtr BandSegmentsPointer = IntPtr.Zero;
             RalroRenCls.shSaDemodData_t DemodData = new RalroRenCls.shSaDemodData_t();
             RalroRenCls.shSaParameters_t SaParameters = new RalroRenCls.shSaParameters_t();
             int ErrorCode;
@@ -76,8 +75,6 @@ namespace DemodSignal
 
         private static int DisplayError(int ErrorCode)
         {
-            int DisplayError = default;
-
             ASCIIEncoding ASCII = new ASCIIEncoding();
             RalroRenCls.shErrorData ErrorData = new RalroRenCls.shErrorData();
             // Message buffer of 257 bytes filled by VbshGetLastError; it is printed as ASCII in
@@ -91,7 +88,7 @@ namespace DemodSignal
             Console.ReadKey();
 
             // Always returns 0; callers ignore the result.
-            return DisplayError;
+            return 0;
         }
 
         private static int startDemodSignal(byte[] DeviceConnection, ref RalroRenCls.shSaParameters_t SaParameters, RalroRenCls.shSaDemodData_t SaDemodData, short TimeOut, int ModType)
@@ -101,8 +98,6 @@ namespace DemodSignal
 
 
             int ErrorCode;
-
-            RalroRenCls.shSaParameters_t sweepParameters = new RalroRenCls.shSaParameters_t();
 
             int counter;
 
@@ -215,7 +210,6 @@ namespace DemodSignal
         private static int GetDemodData(byte[] DeviceConnection, ref RalroRenCls.shSaDemodData_t SaDemodData, short Timeout)
         {
             int ErrorCode = 0;
-            int Loop = 0;
 
             ErrorCode = MyVbClass.VbshSaGetDemodData(DeviceConnection, ref SaDemodData, Timeout);
             if (ErrorCode != 0)

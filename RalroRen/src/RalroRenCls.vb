@@ -309,9 +309,6 @@ Public Class RalroRenCls
         ' The buffer is newly allocated, so every byte ConvertParamsToBytes does not write stays
         ' zero.
         Dim Params(MaxParamsLn) As Byte
-        Dim TO4() As Byte = New Byte(8) {}
-        Dim Status As Integer = 0
-        Dim Result As Integer = 0
         ConvertParamsToBytes(Params, SaParameters) '//--Translates the Parameters into the array of Bytes
         Return shSaStart(Connection, Params) '//--Unmanaged function call to the DLL
     End Function
@@ -328,8 +325,7 @@ Public Class RalroRenCls
         Dim DllData(MaxSaDataLn) As Byte
         Dim Index As Integer = 0
         Dim Status As Integer = 0
-        Dim I, J, K, NPts As Integer
-        Dim Ones As Integer = 0
+        Dim I, J, K As Integer
 
         Status = shSaGetData(Connection, DllData, TimeOut)
         ' Any nonzero driver status returns at once, leaving MySaData exactly as it was passed in.
@@ -353,7 +349,6 @@ Public Class RalroRenCls
         ' the start of the sweep values. Those end at 11296, inside the 11301-byte buffer.
         K = Index + (MaxSaDataPts * MaxDoubleLn)
         J = K + (MaxSaDataPts * MaxSingleLn)
-        NPts = MaxSaDataPts - 1
         For I = 0 To MaxSaDataPts - 1
             ' Zero span fills only TimeData, and every other measurement fills only FreqData. The
             ' array not filled keeps its previous contents.
@@ -427,14 +422,12 @@ Public Class RalroRenCls
     '---------------------------------------Get Error information----------
     '
     Public Function VbshGetLastError(ByRef LastError As shErrorData)
-        Dim Status As Integer
         Dim ErrorMessage(MaxErrorLn) As Byte
-        Dim Error_Renamed As New System.Text.ASCIIEncoding
         Dim I As Integer
         ' The caller's current ErrorCode is placed in bytes 0-3 before the call, because the
         ' driver receives this same buffer.
         ReadBytes(ErrorMessage, LastError.ErrorCode, 0, 4) 'load the byte array to pass to the unmanaged function
-        Status = shGetLastError(ErrorMessage) ' Call the dll passing the first four bytes
+        shGetLastError(ErrorMessage) ' Call the dll passing the first four bytes
         LastError.ErrorCode = CType(Int(ReadDouble(ErrorMessage, 0, 4)), Int32) 'extract int error code
         ' This copies bytes 4 to 259, which is 260 - 4 = 256 message bytes.
         For I = 0 To MaxErrorLn - MaxIntLn - 1
@@ -633,7 +626,6 @@ Public Class RalroRenCls
         Dim Temp3k As Double = 0
         Dim Temp2M As Double = 0
         Dim TempBig As Double = 0
-        Dim Total As Double = 0
         Temp1 = bytes(StartIndex)
         Temp4 = bytes(StartIndex + 1)
         ' Temp2 is reused for byte 3 just below, so byte 4 must be scaled into TempBig here,
@@ -649,14 +641,12 @@ Public Class RalroRenCls
             Temp3k = Temp2 * &H1000000
         End If
         Temp4 *= &H100
-        Total = TempBig + Temp3k + Temp2M + Temp4 + Temp1
-        ReadDouble = Total
+        Return TempBig + Temp3k + Temp2M + Temp4 + Temp1
     End Function
     '
     Private Function ReadBytesFromShort(ByVal Bytes() As Byte, ByVal ShortValue As Short, ByVal StartIndex As Integer) As Integer
         Dim Status As Integer = 0
-        Dim Temp(2) As Byte
-        Temp = BitConverter.GetBytes(ShortValue)
+        Dim Temp As Byte() = BitConverter.GetBytes(ShortValue)
         Bytes(StartIndex) = Temp(0)
         Bytes(StartIndex + 1) = Temp(1)
         Return Status
@@ -664,15 +654,7 @@ Public Class RalroRenCls
     '
     Private Function ReadBytes(ByVal bytes() As Byte, ByVal DoubleValue As Double, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Integer
         Dim Tempshort As Integer = 0
-        Dim Temp4 As Integer = 0
-        Dim Temp3 As Integer = 0
-        Dim Temp2 As Double = 0
-        Dim Tempk3 As Double = 0
-        Dim TempM2 As Double = 0
-        Dim TempBig As Double = 0
-        Dim Total As Double = 0
         Dim Temp4Big As Double = 0
-        Dim Temp3Big As Double = 0
         Dim Temp2Big As Double = 0
         Dim TempM2Big As Double = 0
         Dim Tempk3Big As Double = 0
@@ -725,8 +707,7 @@ Public Class RalroRenCls
     '
     Private Function ReadBytesFromSingle(ByVal Bytes() As Byte, ByVal SingleValue As Single, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Integer
         Dim Status As Integer = 0
-        Dim temp(MaxSingleLn) As Byte
-        temp = BitConverter.GetBytes(SingleValue)
+        Dim temp As Byte() = BitConverter.GetBytes(SingleValue)
         Bytes(StartIndex) = temp(0)
         Bytes(StartIndex + 1) = temp(1)
         Bytes(StartIndex + 2) = temp(2)
