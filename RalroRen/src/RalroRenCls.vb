@@ -238,7 +238,7 @@ Public Class RalroRenCls
     Private Declare Function shConnectDefault Lib "PelsaVanWinc.dll" (ByVal Connection As Byte()) As Integer
     '
     'Spectrum Analyzer functions
-    Private Declare Function shSaParametersInit Lib "PelsaVanWinc.dll" (ByVal Parmeters As Byte()) As Integer
+    Private Declare Function shSaParametersInit Lib "PelsaVanWinc.dll" (ByVal Parameters As Byte()) As Integer
 
     Private Declare Function shSaStart Lib "PelsaVanWinc.dll" (ByVal Connection As Byte(), ByVal SaParameters As Byte()) As Integer
 
@@ -264,7 +264,7 @@ Public Class RalroRenCls
 
     Private Declare Function shSetVolume Lib "PelsaVanWave.dll" (ByVal Volume As Short) As Integer
 
-    Private Declare Function shPlayAudioData Lib "PelsaVanWave.dll" (ByVal AudioData As Byte(), ByVal p1 As Short) As Integer
+    Private Declare Function shPlayAudioData Lib "PelsaVanWave.dll" (ByVal AudioData As Byte(), ByVal SampleCount As Short) As Integer
 
     Private Declare Function shCloseAudio Lib "PelsaVanWave.dll" () As Integer
 
@@ -409,7 +409,7 @@ Public Class RalroRenCls
             DemodData.DemodDataCount = MaxDemodCount
         End If
         For I = 0 To DemodData.DemodDataCount - 1
-            ReadBytesFromShort(AudioData, DemodData.DemodData(I), I * 2)
+            WriteBytesFromShort(AudioData, DemodData.DemodData(I), I * 2)
         Next
         Return shPlayAudioData(AudioData, DemodData.DemodDataCount)
     End Function
@@ -426,7 +426,7 @@ Public Class RalroRenCls
         Dim I As Integer
         ' The caller's current ErrorCode is placed in bytes 0-3 before the call, because the
         ' driver receives this same buffer.
-        ReadBytes(ErrorMessage, LastError.ErrorCode, 0, 4) 'load the byte array to pass to the unmanaged function
+        WriteBytes(ErrorMessage, LastError.ErrorCode, 0, 4) 'load the byte array to pass to the unmanaged function
         shGetLastError(ErrorMessage) ' Call the dll passing the first four bytes
         LastError.ErrorCode = CType(Int(ReadDouble(ErrorMessage, 0, 4)), Int32) 'extract int error code
         ' This copies bytes 4 to 259, which is 260 - 4 = 256 message bytes.
@@ -547,58 +547,58 @@ Public Class RalroRenCls
         '
         '//'set desired center frequency in Hertz
         '
-        Status = ReadBytes(ShSaParameters, SaParameters.SaConfigParameters.CenterFrequency, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaConfigParameters.CenterFrequency, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
         '//'set desired span in Hertz
-        Status = ReadBytes(ShSaParameters, SaParameters.SaConfigParameters.FrequencySpan, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaConfigParameters.FrequencySpan, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
         '//' //'set video bandwidth; note that this parameter is passed as shSaBwSettings type
-        Status = ReadBytes(ShSaParameters, SaParameters.SaConfigParameters.VideoBandwidth, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaConfigParameters.VideoBandwidth, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//'set resolution bandwidth; note that this parameter is passed as shSaBwSettings type
-        Status = ReadBytes(ShSaParameters, SaParameters.SaConfigParameters.ResolutionBandwidth, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaConfigParameters.ResolutionBandwidth, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//'set detector mode; note that this parameter is passed as shSaDetectorModes type
-        Status = ReadBytes(ShSaParameters, SaParameters.SaConfigParameters.DetectorMode, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaConfigParameters.DetectorMode, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//'set pre-amp and attenuator values; note that this parameter is passed as shSaPreampAttenSettings type
-        Status = ReadBytes(ShSaParameters, SaParameters.SaConfigParameters.PreampAttenuation, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaConfigParameters.PreampAttenuation, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//---------------shSaTriggerParams------------------------
         '//'set trigger mode; note that this parameter is passed as shSaTriggerModes type
-        Status = ReadBytes(ShSaParameters, SaParameters.SaTriggerParameters.TriggerMode, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaTriggerParameters.TriggerMode, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//'set event mode; note that this parameter is passed as shSaTriggerEvents type
-        Status = ReadBytes(ShSaParameters, SaParameters.SaTriggerParameters.TriggerEvent, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.SaTriggerParameters.TriggerEvent, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//'set external trigger power level
-        Status = ReadBytesFromSingle(ShSaParameters, SaParameters.SaTriggerParameters.PowerLevel, CurrentPos, MaxSingleLn)
+        Status = WriteBytesFromSingle(ShSaParameters, SaParameters.SaTriggerParameters.PowerLevel, CurrentPos, MaxSingleLn)
         CurrentPos += MaxSingleLn
         '//'set trigger delay
-        Status = ReadBytesFromSingle(ShSaParameters, SaParameters.SaTriggerParameters.GateDelay, CurrentPos, MaxIntLn)
+        Status = WriteBytesFromSingle(ShSaParameters, SaParameters.SaTriggerParameters.GateDelay, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//--------------shSaOccBwConfig--------------------------
         '//'set occupied bandwidth parameters
-        Status = ReadBytes(ShSaParameters, SaParameters.OccupiedBandwidth.OccupiedBandwidthType, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.OccupiedBandwidth.OccupiedBandwidthType, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
-        Status = ReadBytesFromSingle(ShSaParameters, SaParameters.OccupiedBandwidth.OccupiedBandwidthLevel, CurrentPos, MaxIntLn)
+        Status = WriteBytesFromSingle(ShSaParameters, SaParameters.OccupiedBandwidth.OccupiedBandwidthLevel, CurrentPos, MaxIntLn)
         CurrentPos += MaxIntLn
         '//-----------------shSaChPowerConfig-----------------------
         '//'set channel power parameters
         '
-        Status = ReadBytes(ShSaParameters, SaParameters.ChannelPower.ChannelWidth, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.ChannelPower.ChannelWidth, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
         '//---------------shSaAdjacentChConfig-----------------------
         '//'set adjacent channel parameters
-        Status = ReadBytes(ShSaParameters, SaParameters.AdjacentChannel.ChannelWidth, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.AdjacentChannel.ChannelWidth, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
-        Status = ReadBytes(ShSaParameters, SaParameters.AdjacentChannel.AdjacentChannelWidth, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.AdjacentChannel.AdjacentChannelWidth, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
-        Status = ReadBytes(ShSaParameters, SaParameters.AdjacentChannel.ChannelSpacing, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.AdjacentChannel.ChannelSpacing, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
         '//---------------shSaZeroSpanConfig-----------------------
         '//'set zero span parameters
-        Status = ReadBytes(ShSaParameters, SaParameters.ZeroSpan.SweepTime, CurrentPos, MaxDoubleLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.ZeroSpan.SweepTime, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
         '//--------------------shCountersConfig-------------------
         '//'set counters parameters
@@ -606,13 +606,13 @@ Public Class RalroRenCls
         For I = 0 To MaxCounters - 1
             ' Each flag is written as 1 or 0 at offsets 104-109. Bytes 110-111 are left untouched.
             ShSaParameters(CurrentPos + I) = CByte(If(SaParameters.Counters.CountersEnable(I), 1, 0))
-            Status = ReadBytes(ShSaParameters, SaParameters.Counters.CountersFrequency(I), CurrentPos + MaxDoubleLn + (I * MaxDoubleLn), MaxDoubleLn)
+            Status = WriteBytes(ShSaParameters, SaParameters.Counters.CountersFrequency(I), CurrentPos + MaxDoubleLn + (I * MaxDoubleLn), MaxDoubleLn)
         Next I
         CurrentPos += (MaxDoubleLn * MaxCounters) + MaxDoubleLn
         '
         '//--------------------shSaDemodSignalConfig-------------------
         '//'set modulation type parameters
-        Status = ReadBytes(ShSaParameters, SaParameters.DemodSignal.ModulationType, CurrentPos, MaxIntLn)
+        Status = WriteBytes(ShSaParameters, SaParameters.DemodSignal.ModulationType, CurrentPos, MaxIntLn)
 
         Return Status
     End Function
@@ -644,7 +644,7 @@ Public Class RalroRenCls
         Return TempBig + Temp3k + Temp2M + Temp4 + Temp1
     End Function
     '
-    Private Function ReadBytesFromShort(ByVal Bytes() As Byte, ByVal ShortValue As Short, ByVal StartIndex As Integer) As Integer
+    Private Function WriteBytesFromShort(ByVal Bytes() As Byte, ByVal ShortValue As Short, ByVal StartIndex As Integer) As Integer
         Dim Status As Integer = 0
         Dim Temp As Byte() = BitConverter.GetBytes(ShortValue)
         Bytes(StartIndex) = Temp(0)
@@ -652,17 +652,17 @@ Public Class RalroRenCls
         Return Status
     End Function
     '
-    Private Function ReadBytes(ByVal bytes() As Byte, ByVal DoubleValue As Double, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Integer
-        Dim Tempshort As Integer = 0
-        Dim Temp4Big As Double = 0
-        Dim Temp2Big As Double = 0
-        Dim TempM2Big As Double = 0
-        Dim Tempk3Big As Double = 0
+    Private Function WriteBytes(ByVal bytes() As Byte, ByVal DoubleValue As Double, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Integer
+        Dim Byte0 As Integer = 0
+        Dim Byte1 As Double = 0
+        Dim Byte4 As Double = 0
+        Dim Byte2 As Double = 0
+        Dim Byte3 As Double = 0
         Dim UBnd As UInt64 = &H10000000000&
-        Dim Big As Long = 4294967296
-        Dim BiggerStill As Integer = 16777216
-        Dim BigMid As Integer = 65536
-        Dim BigLit As Integer = 256
+        Dim Byte4Scale As Long = 4294967296
+        Dim Byte3Scale As Integer = 16777216
+        Dim Byte2Scale As Integer = 65536
+        Dim Byte1Scale As Integer = 256
         ' The value is first rounded to a whole number, so a fraction carries into the higher
         ' bytes. The limit is 2^40 (1099511627776). Larger values return 1 and write nothing, so
         ' the target bytes keep their old contents.
@@ -670,28 +670,28 @@ Public Class RalroRenCls
         If DoubleValue < UBnd Then
             ' The value is peeled off by 2^32, 2^24, 2^16 and 256. Example: 2,400,000,000 Hz
             ' becomes 00 18 0D 8F 00 00 00 00.
-            Temp2Big = Int(DoubleValue / Big)
-            If Temp2Big > BigLit Then Return 1
-            DoubleValue -= Temp2Big * Big
-            Tempk3Big = Int(DoubleValue / BiggerStill)
-            If Tempk3Big > BigLit Then Return 1
-            DoubleValue -= Tempk3Big * BiggerStill
-            TempM2Big = Int(DoubleValue / BigMid)
-            If TempM2Big > BigLit Then Return 1
-            DoubleValue -= TempM2Big * BigMid
-            Temp4Big = Int(DoubleValue / BigLit)
-            If Temp4Big > BigLit Then Return 1
+            Byte4 = Int(DoubleValue / Byte4Scale)
+            If Byte4 > Byte1Scale Then Return 1
+            DoubleValue -= Byte4 * Byte4Scale
+            Byte3 = Int(DoubleValue / Byte3Scale)
+            If Byte3 > Byte1Scale Then Return 1
+            DoubleValue -= Byte3 * Byte3Scale
+            Byte2 = Int(DoubleValue / Byte2Scale)
+            If Byte2 > Byte1Scale Then Return 1
+            DoubleValue -= Byte2 * Byte2Scale
+            Byte1 = Int(DoubleValue / Byte1Scale)
+            If Byte1 > Byte1Scale Then Return 1
             ' Example: 1000.7 is rounded to 1001, giving 3 in byte 1 and 233 in byte 0; 511.7
             ' becomes 512, giving 2 in byte 1 and 0 in byte 0.
-            Tempshort = DoubleValue - (Temp4Big * BigLit)
-            If Tempshort > BigLit Then Return 1
-            bytes(StartIndex) = CType(Tempshort, Byte)
-            bytes(StartIndex + 1) = CType(Temp4Big, Byte)
+            Byte0 = DoubleValue - (Byte1 * Byte1Scale)
+            If Byte0 > Byte1Scale Then Return 1
+            bytes(StartIndex) = CType(Byte0, Byte)
+            bytes(StartIndex + 1) = CType(Byte1, Byte)
             If NumBytes > 2 Then
-                bytes(StartIndex + 2) = CType(TempM2Big, Byte)
-                bytes(StartIndex + 3) = CType(Tempk3Big, Byte)
+                bytes(StartIndex + 2) = CType(Byte2, Byte)
+                bytes(StartIndex + 3) = CType(Byte3, Byte)
                 If NumBytes > 4 Then
-                    bytes(StartIndex + 4) = CType(Temp2Big, Byte)
+                    bytes(StartIndex + 4) = CType(Byte4, Byte)
                     ' Only five significant bytes are produced, so the top three bytes of an
                     ' 8-byte slot are always zero.
                     bytes(StartIndex + 5) = 0
@@ -705,7 +705,7 @@ Public Class RalroRenCls
         End If
     End Function
     '
-    Private Function ReadBytesFromSingle(ByVal Bytes() As Byte, ByVal SingleValue As Single, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Integer
+    Private Function WriteBytesFromSingle(ByVal Bytes() As Byte, ByVal SingleValue As Single, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Integer
         Dim Status As Integer = 0
         Dim temp As Byte() = BitConverter.GetBytes(SingleValue)
         Bytes(StartIndex) = temp(0)
