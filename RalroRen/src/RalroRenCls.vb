@@ -20,7 +20,7 @@ Public Class RalroRenCls
     ''' 20000 samples of 2 bytes plus 4 + 4 gives 40008, and an array declared with this bound has
     ''' 40009 elements.
     ''' </summary>
-    Private MaxDemodDataLn As Integer = (20000 * MaxShortLn) + MaxIntLn + 4
+    Private MaxDemodDataLn As Integer = (MaxDemodCount * MaxShortLn) + MaxIntLn + 4
     ''' <summary>
     ''' The sweep layout uses bytes 0 to 11295, so this bound leaves a small margin.
     ''' </summary>
@@ -331,9 +331,9 @@ Public Class RalroRenCls
         ' Any nonzero driver status returns at once, leaving MySaData exactly as it was passed in.
         If Status Then Return Status
         ' Only two bytes are decoded even though the field's slot is 4 bytes wide.
-        MySaData.MeasureId = CType(Int(ReadDouble(DllData, Index, 2)), shSaMeasureId)
+        MySaData.MeasureId = CType(Int(ReadDouble(DllData, Index, MaxShortLn)), shSaMeasureId)
         Index += MaxIntLn
-        MySaData.SweepCount = CType(Int(ReadDouble(DllData, Index, 2)), Short)
+        MySaData.SweepCount = CType(Int(ReadDouble(DllData, Index, MaxShortLn)), Short)
         Index += MaxShortLn
         MySaData.AdcSaturation = CType(DllData(Index), Boolean)
         Index += MaxBoolSize
@@ -353,11 +353,11 @@ Public Class RalroRenCls
             ' Zero span fills only TimeData, and every other measurement fills only FreqData. The
             ' array not filled keeps its previous contents.
             If MySaData.MeasureId = shSaMeasureId.SaZeroSpanId Then
-                MySaData.TimeData(I) = BitConverter.ToSingle(DllData, K + (I * 4))
+                MySaData.TimeData(I) = BitConverter.ToSingle(DllData, K + (I * MaxSingleLn))
             Else
                 MySaData.FreqData(I) = ReadDouble(DllData, Index + (I * MaxDoubleLn), MaxDoubleLn)
             End If
-            MySaData.SweepData(I) = BitConverter.ToSingle(DllData, J + (I * 4))
+            MySaData.SweepData(I) = BitConverter.ToSingle(DllData, J + (I * MaxSingleLn))
         Next I
         '//--Skips counter info now
         Return Status
@@ -371,11 +371,11 @@ Public Class RalroRenCls
     Public Function VbshSaGetDemodData(ByVal connection() As Byte, ByRef MySaDemodData As shSaDemodData_t, ByVal TimeOut As Short) As Integer
         Dim DllData(MaxDemodDataLn) As Byte
         Dim I As Integer
-        Dim Index As Integer = 2
+        Dim Index As Integer = MaxShortLn
         Dim Status As Integer = 0
         Status = shSaGetDemodData(connection, DllData, TimeOut)
         If Status Then Return Status
-        MySaDemodData.DemodDataCount = CType(Int(ReadDouble(DllData, 0, 2)), Short)
+        MySaDemodData.DemodDataCount = CType(Int(ReadDouble(DllData, 0, MaxShortLn)), Short)
         ' The count is capped at 20000 so reads stay inside the 40009-byte buffer. The highest
         ' index read is 2 + 19999*2 + 1 = 40001.
         If MySaDemodData.DemodDataCount > MaxDemodCount Then
@@ -384,7 +384,7 @@ Public Class RalroRenCls
         ' The loop copies DemodDataCount samples, so DemodData must hold at least that many, up
         ' to 20000.
         For I = 0 To MySaDemodData.DemodDataCount - 1
-            MySaDemodData.DemodData(I) = BitConverter.ToInt16(DllData, Index + (I * 2))
+            MySaDemodData.DemodData(I) = BitConverter.ToInt16(DllData, Index + (I * MaxShortLn))
         Next
         Return Status
     End Function
@@ -409,7 +409,7 @@ Public Class RalroRenCls
             DemodData.DemodDataCount = MaxDemodCount
         End If
         For I = 0 To DemodData.DemodDataCount - 1
-            WriteBytesFromShort(AudioData, DemodData.DemodData(I), I * 2)
+            WriteBytesFromShort(AudioData, DemodData.DemodData(I), I * MaxShortLn)
         Next
         Return shPlayAudioData(AudioData, DemodData.DemodDataCount)
     End Function
@@ -426,12 +426,12 @@ Public Class RalroRenCls
         Dim I As Integer
         ' The caller's current ErrorCode is placed in bytes 0-3 before the call, because the
         ' driver receives this same buffer.
-        WriteBytes(ErrorMessage, LastError.ErrorCode, 0, 4) 'load the byte array to pass to the unmanaged function
+        WriteBytes(ErrorMessage, LastError.ErrorCode, 0, MaxIntLn) 'load the byte array to pass to the unmanaged function
         shGetLastError(ErrorMessage) ' Call the dll passing the first four bytes
-        LastError.ErrorCode = CType(Int(ReadDouble(ErrorMessage, 0, 4)), Int32) 'extract int error code
+        LastError.ErrorCode = CType(Int(ReadDouble(ErrorMessage, 0, MaxIntLn)), Int32) 'extract int error code
         ' This copies bytes 4 to 259, which is 260 - 4 = 256 message bytes.
         For I = 0 To MaxErrorLn - MaxIntLn - 1
-            LastError.ErrorMessage(I) = ErrorMessage(I + 4)
+            LastError.ErrorMessage(I) = ErrorMessage(I + MaxIntLn)
         Next I
         Return 0
     End Function
@@ -460,9 +460,9 @@ Public Class RalroRenCls
         '
         '    '//------------------ shSaConfigParams-------------
         ' 
-        SaParameters.SaConfigParameters.CenterFrequency = ReadDouble(ShSaParameters, CurrentPos, 8)
+        SaParameters.SaConfigParameters.CenterFrequency = ReadDouble(ShSaParameters, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
-        SaParameters.SaConfigParameters.FrequencySpan = ReadDouble(ShSaParameters, CurrentPos, 8)
+        SaParameters.SaConfigParameters.FrequencySpan = ReadDouble(ShSaParameters, CurrentPos, MaxDoubleLn)
         CurrentPos += MaxDoubleLn
         SaParameters.SaConfigParameters.VideoBandwidth = CType(Int(ReadDouble(ShSaParameters, CurrentPos, MaxIntLn)), shSaBwSettings)
         CurrentPos += MaxIntLn
