@@ -1,11 +1,9 @@
 using System;
 using System.Text;
 using RalroRen;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace DemodSignal
 {
-    [StandardModule]
     sealed class DemodSignal
     {
         private static RalroRenCls MyVbClass = new RalroRenCls();

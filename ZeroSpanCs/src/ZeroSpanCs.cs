@@ -13,7 +13,7 @@ namespace ZeroSpanCs
 
             int Result = 0;
 
-            // VBSH conncetion device settings
+            // VBSH connection device settings
             byte[] DeviceConnection = new byte[100];
 
             RalroRen.RalroRenCls.shSaParameters_t SaParameters = new RalroRen.RalroRenCls.shSaParameters_t();
