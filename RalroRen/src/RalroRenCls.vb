@@ -619,29 +619,29 @@ Public Class RalroRenCls
     '
     '********************************************** Read bytes ***************************
     Private Function ReadDouble(ByVal bytes() As Byte, ByVal StartIndex As Integer, ByVal NumBytes As Integer) As Double
-        Dim Temp1 As Integer = 0
-        Dim Temp4 As Integer = 0
-        Dim Temp3 As Integer = 0
-        Dim Temp2 As Double = 0
-        Dim Temp3k As Double = 0
-        Dim Temp2M As Double = 0
-        Dim TempBig As Double = 0
-        Temp1 = bytes(StartIndex)
-        Temp4 = bytes(StartIndex + 1)
-        ' Temp2 is reused for byte 3 just below, so byte 4 must be scaled into TempBig here,
+        Dim Byte0 As Integer = 0
+        Dim Byte1 As Integer = 0
+        Dim Byte2 As Integer = 0
+        Dim HighByte As Double = 0
+        Dim Byte3Value As Double = 0
+        Dim Byte2Value As Double = 0
+        Dim Byte4Value As Double = 0
+        Byte0 = bytes(StartIndex)
+        Byte1 = bytes(StartIndex + 1)
+        ' HighByte is reused for byte 3 just below, so byte 4 must be scaled into Byte4Value here,
         ' before that reuse.
         If NumBytes > 4 Then
-            Temp2 = bytes(StartIndex + 4)
-            TempBig = Temp2 * (&H100000000L)
+            HighByte = bytes(StartIndex + 4)
+            Byte4Value = HighByte * (&H100000000L)
         End If
         If NumBytes > 2 Then
-            Temp3 = bytes(StartIndex + 2)
-            Temp2 = bytes(StartIndex + 3)
-            Temp2M = Temp3 * &H10000
-            Temp3k = Temp2 * &H1000000
+            Byte2 = bytes(StartIndex + 2)
+            HighByte = bytes(StartIndex + 3)
+            Byte2Value = Byte2 * &H10000
+            Byte3Value = HighByte * &H1000000
         End If
-        Temp4 *= &H100
-        Return TempBig + Temp3k + Temp2M + Temp4 + Temp1
+        Byte1 *= &H100
+        Return Byte4Value + Byte3Value + Byte2Value + Byte1 + Byte0
     End Function
     '
     Private Function WriteBytesFromShort(ByVal Bytes() As Byte, ByVal ShortValue As Short, ByVal StartIndex As Integer) As Integer
